@@ -1,0 +1,68 @@
+Option Explicit ON 
+
+Imports System.IO
+
+Module TextUtility
+    Sub Table2Text()
+        On Error Resume Next
+        Dim i As Short
+        Dim table As String
+        Dim cur_db_path As String
+        Dim accessdb As AccessDB
+
+        accessdb = New AccessDB()
+        cur_db_path = accessdb.GetDBPath()
+        accessdb.InitDB()
+        For i = 0 To accessdb.GetTableCount - 1
+            table = CType(accessdb.GetTableName(i), String)
+            Kill(cur_db_path + "\table_data\" + table + ".csv")
+            accessdb.Exec_Sql("SELECT " + table + ".*" + _
+                              "INTO [" + table + "#csv]" + _
+                              "IN """ + cur_db_path + "\table_data" + """ ""Text;HDR=YES;""" + _
+                              "FROM " + table + ";")
+        Next
+    End Sub
+    Sub Text2Table()
+        Dim i As Short
+        Dim et() As String = New String(0) {}
+        Dim accessdb As AccessDB = New AccessDB
+
+        accessdb.InitDB()
+        Call GetFIL_FUN(accessdb.GetDBPath() + "\table_data\", et)
+        On Error Resume Next
+
+        For i = 0 To UBound(et)
+            accessdb.Exec_Sql("DROP TABLE " + et(i))
+            accessdb.Exec_Sql("SELECT [" & et(i) & "#csv].* INTO [" & et(i) & "] FROM [" & et(i) & "#csv] IN """ & _
+                    accessdb.GetDBPath + "\table_data"" ""Text;HDR=YES;"";")
+        Next
+    End Sub
+
+    Sub DeleteAllTable()
+        Dim i As Short
+        Dim accessdb As AccessDB
+        accessdb = New AccessDB()
+        accessdb.InitDB()
+
+        For i = 0 To accessdb.GetTableCount - 1
+            accessdb.Exec_Sql("DROP TABLE " + accessdb.GetTableName(i))
+        Next i
+    End Sub
+
+    Private Sub GetFIL_FUN(ByVal Path As String, ByRef TBL() As String)
+        Dim temp As String
+
+        ReDim TBL(0)
+
+        temp = Dir(Path)
+        Do Until temp = ""
+            If Right(temp, 4) = ".csv" Then
+                TBL(UBound(TBL)) = Left(temp, Len(temp) - 4)
+                ReDim Preserve TBL(UBound(TBL) + 1)
+            End If
+            temp = Dir()
+
+
+        Loop
+    End Sub
+End Module

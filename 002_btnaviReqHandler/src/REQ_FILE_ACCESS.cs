@@ -1,0 +1,147 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace btnaviReqHandler {
+	/// <summary>
+	/// 4-byte packing. dmy3 and dmy4 pad mode and size so that data starts on a 4-byte boundary.
+	/// </summary>
+	[StructLayout(LayoutKind.Sequential, Pack=4)]
+	/// <summary>
+	/// ReqId: 20 - 21
+	/// </summary>
+	internal struct REQ_FILE_ACCESS {
+		/// <summary>
+		/// ディレクトリパス
+		/// </summary>
+		[MarshalAs(UnmanagedType.ByValTStr, SizeConst=63*2+1)]
+		public string		pc_path;
+		private byte		dmy1;
+		/// <summary>
+		/// ファイル名
+		/// </summary>
+		[MarshalAs(UnmanagedType.ByValTStr, SizeConst=63*2+1)]
+		public string		pc_filename;
+		private byte		dmy2;
+		/// <summary>
+		/// R/Wポジション
+		/// </summary>
+		public int			pos;
+		/// <summary>
+		/// mode 0x10 : 上書きモード
+		/// mode 0x08 : 追加モード
+		/// mode 0x04 : テキスト
+		/// mode 0x02 : 書き込み
+		/// mode 0x01 : 読み込み
+		/// </summary>
+		public byte			mode;
+		private byte		dmy3;
+		/// <summary>
+		/// mode 0x02(書込み)の場合のデータサイズ
+		/// </summary>
+		public short		size;
+		/// <summary>
+		/// Two bytes that complete the 4-byte block begun by mode and size.
+		/// </summary>
+		[MarshalAs(UnmanagedType.ByValArray, SizeConst=2)]
+		private byte[]		dmy4;
+		/// <summary>
+		/// mode 0x02(書込み)の場合の書き込みデータ
+		/// </summary>
+		public VARIABLE_DATA data;
+
+		public VARIABLE_DATA option0;
+		public VARIABLE_DATA option1;
+		public VARIABLE_DATA option2;
+	}
+
+	/// <summary>
+	/// File Access 情報を保持するデータ構造体です。
+	/// </summary>
+	public class BTRequestFile2 : IRequest, IDisposable {
+		#region フィールド
+
+		private int seqno_;
+
+		private ushort reqId_;
+
+		private string ipAddress_;
+
+		private REQ_FILE_ACCESS reqf_;
+
+		#endregion
+
+		#region 初期化
+
+		/// <summary>
+		/// このクラスの新しいインスタンスを初期化します。
+		/// </summary>
+		/// <param name="seqno"> シーケンス番号</param>
+		/// <param name="reqf">ファイル情報</param>
+		/// <param name="ip">IP アドレス</param>
+		internal BTRequestFile2(int seqno, ref REQ_FILE_ACCESS reqf, string ip) {
+			seqno_ = seqno;
+			reqf_ = reqf;
+			ipAddress_ = ip;
+		}
+
+		/// <summary>
+		/// デストラクタです。
+		/// </summary>
+		~BTRequestFile2() {
+			Dispose(false);
+		}
+
+		/// <summary>
+		/// このオブジェクトが使用していたすべてのリソースを解放します。
+		/// </summary>
+		public void Dispose() {
+			Dispose(true);
+			GC.SuppressFinalize(this);
+		}
+
+		/// <summary>
+		/// このオブジェクトが使用していたリソースを解放します。
+		/// </summary>
+		/// <param name="disposing">マネージ／アンマネージ どちらのオブジェクトを解放するかのフラグ</param>
+		protected virtual void Dispose(bool disposing) {
+			if( disposing ) {
+			}
+		}
+
+		#endregion
+
+		#region プロパティ
+
+		/// <summary>
+		/// IP アドレスを取得または設定します。
+		/// </summary>
+		public string IPAddress { get { return ipAddress_; } }
+
+		/// <summary>
+		/// シーケンス番号を取得または設定します。
+		/// </summary>
+		public int SequenceNumber { get { return seqno_; } }
+
+		/// <summary>
+		/// リクエストの種類を取得または設定します。
+		/// </summary>
+		public RequestID RequestID { get { return (RequestID)reqId_; } }
+
+		/// <summary>
+		/// ディレクトリパスを取得または設定します。
+		/// </summary>
+		public string Directory { get { return reqf_.pc_path; } }
+
+		/// <summary>
+		/// ファイル名を取得または設定します。
+		/// </summary>
+		public string Filename { get { return reqf_.pc_filename; } }
+
+		/// <summary>
+		/// ポジションを取得または設定します。
+		/// </summary>
+		public int Position { get { return reqf_.pos; } }
+
+		#endregion
+	}
+}
