@@ -322,6 +322,17 @@ Public Class MainForm
     End Sub
 
     ''' <summary>
+    ''' 処理状態ダイアログの端末表示の更新(端末のスレッドから呼ばれる)
+    ''' </summary>
+    Public Sub UpdateStatusDlg(ByVal ip As String, ByVal enable As Boolean)
+        If Me.InvokeRequired Then
+            Me.Invoke(New StatusDlg.RedrawDelegate(AddressOf StsDlg.Redraw), ip, enable)
+        Else
+            StsDlg.Redraw(ip, enable)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' テーブルをデータグリッドビューにロードする処理
     ''' </summary>
     ''' <remarks>新規作成</remarks>

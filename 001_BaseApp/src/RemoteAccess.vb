@@ -23,7 +23,7 @@ Class RemoteAccess
         access = New AccessDB
         access.InitDB()
         Select Case Handy.requestID
-            Case RequestID.REQID_INSERT
+            Case RequestID.REQID_DB_INSERT
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
                 Try
@@ -53,7 +53,7 @@ CreateTable:
                 Else
                     Handy.Response.Result = -1100
                 End If
-            Case RequestID.REQID_SELECT
+            Case RequestID.REQID_DB_SELECT
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
                 If Left(Handy.Request.Option(1), 7) <> "extract" Then
@@ -86,7 +86,7 @@ CreateTable:
                         Exit Select
                     End If
                 End If
-            Case RequestID.REQID_SELECTINTO
+            Case RequestID.REQID_DB_SELECT_INTO_FILE
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
                 sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, bthandyreq_db.NewValues)
@@ -113,7 +113,7 @@ CreateTable:
                     Handy.Response.Result = rc
                     Exit Select
                 End If
-            Case RequestID.REQID_DIRECTSQL
+            Case RequestID.REQID_DB_SQLDIRECT
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
                 rc = CType(access.Exec_selectintofile(bthandyreq_db.Sql, Handy.Ip, bthandyresp_db.ResultValues), Int16)
@@ -123,7 +123,7 @@ CreateTable:
                 Else
                     Handy.Response.Result = rc
                 End If
-            Case RequestID.REQID_DELETE
+            Case RequestID.REQID_DB_DELETE
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
                 sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, Nothing)
@@ -148,7 +148,7 @@ CreateTable:
                     Handy.Response.Result = rc
                 End If
 
-            Case RequestID.REQID_UPDATE
+            Case RequestID.REQID_DB_UPDATE
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
                 sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, Nothing)
@@ -173,7 +173,7 @@ CreateTable:
                     Handy.Response.Result = rc
                 End If
 
-            Case RequestID.REQID_SELECTCOUNT
+            Case RequestID.REQID_DB_COUNT
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
                 sql = access.MakeSql_SelectCount(bthandyreq_db.TableName, bthandyreq_db.KeyValues)
@@ -188,7 +188,7 @@ CreateTable:
                     Handy.Response.Result = rc
                 End If
 
-            Case RequestID.REQID_READFILE
+            Case RequestID.REQID_F_READ
                 bthandyreq_file = CType(Handy.Request, BTRequestFile2)
                 bthandyresp_file = CType(Handy.Response, BTResponseFile2)
                 If bthandyreq_file.Size = 0 Then
@@ -202,15 +202,15 @@ CreateTable:
                     ReDim databin(bthandyreq_file.Size - 1)
                 End If
                 Try
-                    pcname = bthandyreq_file.PcPath + bthandyreq_file.PcFilename
-                    pos = bthandyreq_file.Pos
+                    pcname = bthandyreq_file.Directory + bthandyreq_file.Filename
+                    pos = bthandyreq_file.Position
                     fp = CType(FreeFile(), Int16)
                     FileOpen(fp, pcname, OpenMode.Binary, OpenAccess.Read)
                     FileGet(fp, databin, pos + 1)
                     FileClose(fp)
                     FileClose(fp)
                     bthandyresp_file.Result = 0
-                    bthandyresp_file.Pos = bthandyreq_file.Pos + bthandyreq_file.Size
+                    bthandyresp_file.Pos = bthandyreq_file.Position + bthandyreq_file.Size
                     bthandyresp_file.Size = bthandyreq_file.Size
                     bthandyresp_file.DataBinary = databin
                 Catch x As Exception
@@ -219,13 +219,13 @@ CreateTable:
                     bthandyresp_file.DataBinary = databin
                     bthandyresp_file.Result = -1100
                 End Try
-            Case RequestID.REQID_WRITEFILE
+            Case RequestID.REQID_F_WRITE
                 bthandyreq_file = CType(Handy.Request, BTRequestFile2)
                 bthandyresp_file = CType(Handy.Response, BTResponseFile2)
                 ReDim databin(1)
                 bthandyresp_file.DataBinary = databin
                 Try
-                    pcname = bthandyreq_file.PcPath + bthandyreq_file.PcFilename
+                    pcname = bthandyreq_file.Directory + bthandyreq_file.Filename
                     Dim srcbin As Array = bthandyreq_file.Databinary
                     Dim hc((srcbin.Length - 1)) As Byte
                     For i = 0 To srcbin.Length - 1
@@ -236,8 +236,8 @@ CreateTable:
                     Select Case bthandyreq_file.Mode
                         Case UpDown_ModeCode.WriteFilePosKeep
                             '続きから開始
-                            If bthandyreq_file.Pos < 0 Then Throw New Exception("minus pos")
-                            pos = bthandyreq_file.Pos
+                            If bthandyreq_file.Position < 0 Then Throw New Exception("minus pos")
+                            pos = bthandyreq_file.Position
                         Case UpDown_ModeCode.WriteFileAdd
                             '継ぎ足し
                             Try
@@ -247,7 +247,7 @@ CreateTable:
                             End Try
                         Case UpDown_ModeCode.WriteFileCreated
                             '新規ファイル作成
-                            If bthandyreq_file.Pos < 0 Then Throw New Exception("minus pos")
+                            If bthandyreq_file.Position < 0 Then Throw New Exception("minus pos")
                             If File.Exists(pcname) Then
                                 Kill(pcname)
                             End If
@@ -264,7 +264,7 @@ CreateTable:
                     Handy.Response.Result = -1100
                 End Try
 
-            Case RequestID.REQID_DROP
+            Case RequestID.REQID_DB_FIN
                 If Left(Handy.Request.Option(1), 4) = "drop" Then
                     rc = CType(access.Exec_DropExtract(Right(Handy.Request.Option(1), 12)), Int16)
                     If rc < 0 Then

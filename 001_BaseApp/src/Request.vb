@@ -30,12 +30,12 @@ Public Class Request
         Dim r As New RemoteAccess
         r.RequestArrival(ip_, handy_)
         If mainForm_.CheckBox1.Checked = True And _
-            (handy_.requestID = btnaviReqHandler.RequestID.REQID_INSERT Or _
-            handy_.requestID = btnaviReqHandler.RequestID.REQID_DELETE Or _
-            handy_.requestID = btnaviReqHandler.RequestID.REQID_UPDATE Or _
-            (handy_.requestID = btnaviReqHandler.RequestID.REQID_SELECT And _
+            (handy_.requestID = btnaviReqHandler.RequestID.REQID_DB_INSERT Or _
+            handy_.requestID = btnaviReqHandler.RequestID.REQID_DB_DELETE Or _
+            handy_.requestID = btnaviReqHandler.RequestID.REQID_DB_UPDATE Or _
+            (handy_.requestID = btnaviReqHandler.RequestID.REQID_DB_SELECT And _
             Left(handy_.Request.Option(1), 7) = "extract") Or _
-            (handy_.requestID = btnaviReqHandler.RequestID.REQID_DROP And _
+            (handy_.requestID = btnaviReqHandler.RequestID.REQID_DB_FIN And _
             Left(handy_.Request.Option(1), 4) = "drop")) Then
             With CType(handy_.Request, btnaviReqHandler.BTRequestDB2)
                 mainForm_.RedrawTable(.TableName)

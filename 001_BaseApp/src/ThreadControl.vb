@@ -42,6 +42,7 @@ Public Class ThreadControl
 
     <CLSCompliant(False)>
     Public Sub AddResult(ByVal ip As String, ByVal seq As UInteger, ByVal result As String)
+        RemoteAccess.ErrorLog(ip & "の処理結果(" & seq.ToString() & "):" & result)
     End Sub
 
     <CLSCompliant(False)>

@@ -25,6 +25,14 @@ namespace btnaviReqHandler {
 		REQID_F_SEND				= 0x1E,  // ƒtƒ@ƒCƒ‹‘¼‘€ì(""ã‘‚«)
 		REQID_F_RECV				= 0x1F,  // ƒtƒ@ƒCƒ‹‘—M'01/07/25
 		REQID_USER					= 0x28,  // ƒ†[ƒUˆÃØ
+		REQID_INFO					= 0x32,
+		REQID_SECUCHECK				= 0x33,
+		REQID_DLGCHECK				= 0x34,
+		REQID_BROADCAST				= 0x35,
+		REQID_BCASTRPCGTWY			= 0x36,
+		REQID_IPLIST				= 0x37,
+		REQID_CREATE				= 0x38,
+		REQID_IP2COMLIST			= 0x39,
 	};
 
 	/// <summary>

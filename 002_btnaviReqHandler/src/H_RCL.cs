@@ -39,6 +39,10 @@ namespace btnaviReqHandler {
 			field_.data = new VARIABLE_DATA(0, null);
 		}
 
+		~BTHRCLField() {
+			field_.data.Free();
+		}
+
 		#endregion
 
 		#region プロパティ
@@ -72,6 +76,14 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public int Length {
 			get { return field_.data.length; }
+		}
+
+		/// <summary>
+		/// 値を文字列(Shift-JIS)で取得または設定します。
+		/// </summary>
+		public string Value {
+			get { return new VariableData(field_.data); }
+			set { Receipt = (sbyte[])(Array)VariableData.Encoding.GetBytes(value ?? ""); }
 		}
 
 		#endregion

@@ -52,6 +52,14 @@ namespace btnaviReqHandler {
 
 		private DataTable receipt_ = null;
 
+		private VariableData sql_;
+
+		private BTDBRecords2 keyValues_;
+
+		private BTDBRecords2 newValues_;
+
+		private VariableData[] options_;
+
 		#endregion
 
 		#region 初期化
@@ -63,6 +71,11 @@ namespace btnaviReqHandler {
 			seqno_ = seqno;
 			reqdb_ = reqdb;
 			ipAddress_ = ip;
+			// 可変長データは共有バッファを指すので、次の要求で上書きされる前に複写します。
+			sql_ = new VariableData(reqdb.sql);
+			keyValues_ = new BTDBRecords2(reqdb.keydata);
+			newValues_ = new BTDBRecords2(reqdb.newdata);
+			options_ = VariableData.Options(reqdb.option0, reqdb.option1, reqdb.option2);
 		}
 
 		/// <summary>
@@ -111,7 +124,22 @@ namespace btnaviReqHandler {
 		/// <summary>
 		/// SQL を取得します。
 		/// </summary>
-		public VariableData SQL { get { return new VariableData(reqdb_.sql); } }
+		public VariableData SQL { get { return sql_; } }
+
+		/// <summary>
+		/// テーブル名を取得します。
+		/// </summary>
+		public string TableName { get { return reqdb_.table; } }
+
+		/// <summary>
+		/// キー(条件)の項目を取得します。
+		/// </summary>
+		public BTDBRecords2 KeyValues { get { return keyValues_; } }
+
+		/// <summary>
+		/// 挿入/変更する項目(SELECT では取り出す項目)を取得します。
+		/// </summary>
+		public BTDBRecords2 NewValues { get { return newValues_; } }
 
 		/// <summary>
 		/// SELECT を実行する場合のキー＆Where指定データ(Condition)へのアクセスを提供します。
@@ -142,6 +170,13 @@ namespace btnaviReqHandler {
 		#endregion
 
 		#region メソッド
+
+		/// <summary>
+		/// オプション(0～2)を文字列で取得します。
+		/// </summary>
+		public string Option(int index) {
+			return options_[index];
+		}
 
 		/// <summary>
 		/// Decodes a record into rows. Each entry starts with a zero-terminated text field, decoded

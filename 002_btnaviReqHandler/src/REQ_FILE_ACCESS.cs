@@ -68,6 +68,10 @@ namespace btnaviReqHandler {
 
 		private REQ_FILE_ACCESS reqf_;
 
+		private byte[] data_;
+
+		private VariableData[] options_;
+
 		#endregion
 
 		#region 初期化
@@ -82,6 +86,10 @@ namespace btnaviReqHandler {
 			seqno_ = seqno;
 			reqf_ = reqf;
 			ipAddress_ = ip;
+			// 可変長データは共有バッファを指すので、次の要求で上書きされる前に複写します。
+			sbyte[] data = ( reqf.data != null ) ? reqf.data.receipt : null;
+			data_ = ( data != null ) ? (byte[])(Array)data : new byte[0];
+			options_ = VariableData.Options(reqf.option0, reqf.option1, reqf.option2);
 		}
 
 		/// <summary>
@@ -142,6 +150,28 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public int Position { get { return reqf_.pos; } }
 
+		/// <summary>
+		/// 読み込む/書き込むデータサイズを取得します。
+		/// </summary>
+		public int Size { get { return reqf_.size; } }
+
+		/// <summary>
+		/// モードを取得します。
+		/// </summary>
+		public UpDown_ModeCode Mode { get { return (UpDown_ModeCode)reqf_.mode; } }
+
+		/// <summary>
+		/// 書き込みデータを取得します。
+		/// </summary>
+		public byte[] Databinary { get { return data_; } }
+
 		#endregion
+
+		/// <summary>
+		/// オプション(0～2)を文字列で取得します。
+		/// </summary>
+		public string Option(int index) {
+			return options_[index];
+		}
 	}
 }

@@ -36,6 +36,8 @@ namespace btnaviReqHandler {
 		/// </summary>
 		private REQ_FILE_TRNC req_;
 
+		private VariableData[] options_;
+
 		#endregion
 
 		#region 初期化
@@ -47,6 +49,7 @@ namespace btnaviReqHandler {
 			seqno_ = seqno;
 			req_ = req;
 			ipAddress_ = ip;
+			options_ = VariableData.Options(req.option0, req.option1, req.option2);
 		}
 
 		/// <summary>
@@ -108,5 +111,12 @@ namespace btnaviReqHandler {
 		public string DB_Filename { get { return req_.att_file.ht_filename; } }
 
 		#endregion
+
+		/// <summary>
+		/// オプション(0～2)を文字列で取得します。
+		/// </summary>
+		public string Option(int index) {
+			return options_[index];
+		}
 	}
 }

@@ -45,6 +45,8 @@ namespace btnaviReqHandler {
 
 		private REQ_USER req_;
 
+		private VariableData[] options_;
+
 		#endregion
 
 		#region 初期化
@@ -56,6 +58,7 @@ namespace btnaviReqHandler {
 			seqno_ = seqno;
 			req_ = req;
 			ipAddress_ = ip;
+			options_ = VariableData.Options(req.option0, req.option1, req.option2);
 		}
 
 		/// <summary>
@@ -112,5 +115,12 @@ namespace btnaviReqHandler {
 		public string HtFileName { get { return req_.a_file.ht_filename; } }
 
 		#endregion
+
+		/// <summary>
+		/// オプション(0～2)を文字列で取得します。
+		/// </summary>
+		public string Option(int index) {
+			return options_[index];
+		}
 	}
 }

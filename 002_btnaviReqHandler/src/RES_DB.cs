@@ -9,6 +9,10 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public int result;
 		public HRCL_RECORD rcl;
+		/// <summary>
+		/// 処理結果(件数、エラーは負の値)
+		/// </summary>
+		public int ret;
 	}
 	
 	/// <summary>
@@ -19,6 +23,8 @@ namespace btnaviReqHandler {
 		#region フィールド
 
 		private int sequenceNumber_;
+
+		private int result_;
 
 		#endregion
 
@@ -41,6 +47,14 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public int SequenceNumber { get { return sequenceNumber_; } }
 
+		/// <summary>
+		/// 処理結果を取得または設定します。
+		/// </summary>
+		public int Result {
+			get { return result_; }
+			set { result_ = value; }
+		}
+
 		#endregion
 
 		#region メソッド
@@ -53,6 +67,7 @@ namespace btnaviReqHandler {
 
 			response.result = sequenceNumber_;
 			response.rcl = MakeRCL();
+			response.ret = result_;
 
 			return response;
 		}

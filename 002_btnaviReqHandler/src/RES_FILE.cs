@@ -10,6 +10,12 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public int result;
 		public VARIABLE_DATA data;
+		/// <summary>
+		/// 処理結果、処理後のポジション、読み書きしたサイズ
+		/// </summary>
+		public int ret;
+		public int pos;
+		public int size;
 	}
 
 	/// <summary>
@@ -20,7 +26,13 @@ namespace btnaviReqHandler {
 
 		private int sequenceNumber_;
 
-		private VARIABLE_DATA data_ = null;
+		private VARIABLE_DATA data_ = new VARIABLE_DATA(0, null);
+
+		private int result_;
+
+		private int pos_;
+
+		private int size_;
 
 		#endregion
 
@@ -57,6 +69,38 @@ namespace btnaviReqHandler {
 			}
 		}
 
+		/// <summary>
+		/// ファイルの内容をバイト配列で取得または設定します(Data と同じ内容)。
+		/// </summary>
+		public byte[] DataBinary {
+			get { return (byte[])(Array)Data; }
+			set { Data = (sbyte[])(Array)value; }
+		}
+
+		/// <summary>
+		/// 処理結果を取得または設定します。
+		/// </summary>
+		public int Result {
+			get { return result_; }
+			set { result_ = value; }
+		}
+
+		/// <summary>
+		/// 処理後のポジションを取得または設定します。
+		/// </summary>
+		public int Pos {
+			get { return pos_; }
+			set { pos_ = value; }
+		}
+
+		/// <summary>
+		/// 読み書きしたサイズを取得または設定します。
+		/// </summary>
+		public int Size {
+			get { return size_; }
+			set { size_ = value; }
+		}
+
 		#endregion
 
 		#region メソッド
@@ -70,6 +114,9 @@ namespace btnaviReqHandler {
 
 			response.result = sequenceNumber_;
 			response.data = data_;
+			response.ret = result_;
+			response.pos = pos_;
+			response.size = size_;
 
 			return response;
 		}
