@@ -62,7 +62,7 @@ static void print_bytes(const char *name, const unsigned char *p, uint32_t n)
 {
 	printf("%s", name);
 	for (uint32_t i = 0; p && i < n; i++)
-		if (p[i] >= 0x20 && p[i] != '\\' && p[i] != 0x7F) putchar(p[i]); else printf("\\x%02X", p[i]);
+		if (p[i] >= 0x20 && p[i] < 0x7F && p[i] != '\\') putchar(p[i]); else printf("\\x%02X", p[i]);
 	putchar('\n');
 }
 
