@@ -58,7 +58,7 @@ Partial Class MainForm
         Me.MenuItem6 = New System.Windows.Forms.MenuItem
         Me.MenuVersion = New System.Windows.Forms.MenuItem
         Me.FontDialog1 = New System.Windows.Forms.FontDialog
-        Me.DataGrid1 = New System.Windows.Forms.DataGrid
+        Me.DataGrid1 = New MonoDataGrid
         Me.Button1 = New System.Windows.Forms.Button
         Me.CheckBox1 = New System.Windows.Forms.CheckBox
         Me.Button2 = New System.Windows.Forms.Button
