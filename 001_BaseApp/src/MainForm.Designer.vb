@@ -26,7 +26,7 @@ Partial Class MainForm
     Friend WithEvents Table2Csv As System.Windows.Forms.MenuItem
     Friend WithEvents TableAllClear As System.Windows.Forms.MenuItem
     Friend WithEvents Button1 As System.Windows.Forms.Button
-    Friend WithEvents CheckBox1 As System.Windows.Forms.CheckBox
+    Friend WithEvents CheckBox1 As MonoCheckBox
     Friend WithEvents Button2 As System.Windows.Forms.Button
     Public WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents ComboBox1 As System.Windows.Forms.ComboBox
@@ -60,7 +60,7 @@ Partial Class MainForm
         Me.FontDialog1 = New System.Windows.Forms.FontDialog
         Me.DataGrid1 = New MonoDataGrid
         Me.Button1 = New System.Windows.Forms.Button
-        Me.CheckBox1 = New System.Windows.Forms.CheckBox
+        Me.CheckBox1 = New MonoCheckBox
         Me.Button2 = New System.Windows.Forms.Button
         Me.Label1 = New System.Windows.Forms.Label
         Me.ComboBox1 = New System.Windows.Forms.ComboBox

@@ -324,9 +324,10 @@ Public Class MainForm
     ''' <summary>
     ''' 処理状態ダイアログの端末表示の更新(端末のスレッドから呼ばれる)
     ''' </summary>
+    ''' <remarks>終了時にUIスレッドが端末スレッドの終了を待つので、表示の更新は待たずに依頼する</remarks>
     Public Sub UpdateStatusDlg(ByVal ip As String, ByVal enable As Boolean)
         If Me.InvokeRequired Then
-            Me.Invoke(New StatusDlg.RedrawDelegate(AddressOf StsDlg.Redraw), ip, enable)
+            Me.BeginInvoke(New StatusDlg.RedrawDelegate(AddressOf StsDlg.Redraw), ip, enable)
         Else
             StsDlg.Redraw(ip, enable)
         End If
