@@ -6,7 +6,7 @@ Imports BaseApp.Tests.ProgramFixture
 ''' sending requests to it.
 ''' </summary>
 <Collection("program")>
-Public Class JobTests
+Partial Public Class JobTests
     Implements IDisposable
 
     Private ReadOnly form As MainForm

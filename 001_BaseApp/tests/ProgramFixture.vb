@@ -25,20 +25,30 @@ Public Class ProgramFixture
     End Sub
 
     ''' <summary>
-    ''' Runs the terminal stand-in and returns what it printed, pumping the window's messages meanwhile.
+    ''' Starts the terminal stand-in.
     ''' </summary>
-    Friend Shared Function Terminal(ByVal ParamArray args() As String) As String
+    Friend Shared Function StartTerminal(ByVal ParamArray args() As String) As Process
         Dim psi As New ProcessStartInfo(Path.Combine(Here, "terminal"), "-t 10 """ & String.Join(""" """, args) & """")
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
-        Using p As Process = Process.Start(psi)
-            Dim output As Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
-            While Not p.HasExited
-                Application.DoEvents()
-                Thread.Sleep(5)
-            End While
-            Return output.Result
-        End Using
+        Return Process.Start(psi)
+    End Function
+
+    ''' <summary>
+    ''' What the terminal printed, once it ends; the window's messages are pumped meanwhile.
+    ''' </summary>
+    Friend Shared Function Output(ByVal p As Process) As String
+        Dim text As Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
+        While Not p.HasExited
+            Application.DoEvents()
+            Thread.Sleep(5)
+        End While
+        p.Dispose()
+        Return text.Result
+    End Function
+
+    Friend Shared Function Terminal(ByVal ParamArray args() As String) As String
+        Return Output(StartTerminal(args))
     End Function
 
     ''' <summary>
