@@ -47,6 +47,11 @@ Partial Public Class JobTests
         Choose("items")
         Assert.Equal("items", Grid().TableName)
         Assert.Equal(3, Grid().Rows.Count)
+        Choose("")
+        form.ComboBox1.Focus()
+        form.DataGrid1.Focus()
+        Application.DoEvents()
+        Assert.True(form.Visible)
     End Sub
 
     <Fact>
