@@ -262,7 +262,7 @@ namespace btnaviReqHandler {
 				return;
 			}
 
-			han.request_  = new BTRequestDB2(RSeq, ref req_db_access, ipstr);
+			han.request_  = new BTRequestDB2(RSeq, (ushort)reqID, ref req_db_access, ipstr);
 			han.response_ = new BTResponseDB2(RSeq);
 
 			RequestArrival_.Invoke(this, new BTRemoteAccessRequestEventArgs(ipstr, han, seq));
@@ -298,7 +298,7 @@ namespace btnaviReqHandler {
 				return;
 			}
 
-			han.request_  = new BTRequestFile2(RSeq, ref pf, ipstr);
+			han.request_  = new BTRequestFile2(RSeq, (ushort)reqID, ref pf, ipstr);
 			han.response_ = new BTResponseFile2(RSeq);
 
 			RequestArrival_.Invoke(this, new BTRemoteAccessRequestEventArgs(ipstr, han, seq));
@@ -335,7 +335,7 @@ namespace btnaviReqHandler {
 				return;
 			}
 
-			han.request_  = new BTRequestFileTransfer2(RSeq, ref req_file_access, ipstr);
+			han.request_  = new BTRequestFileTransfer2(RSeq, (ushort)reqID, ref req_file_access, ipstr);
 			han.response_ = new BTResponseFileTransfer2(RSeq);
 
 			RequestArrival_.Invoke(this, new BTRemoteAccessRequestEventArgs(ipstr, han, seq));
@@ -369,7 +369,7 @@ namespace btnaviReqHandler {
 				return;
 			}
 
-			han.request_  = new BTRequestUser2(RSeq, ref rcl, ipstr);
+			han.request_  = new BTRequestUser2(RSeq, (ushort)reqID, ref rcl, ipstr);
 			han.response_ = new BTResponseUser2(RSeq);
 
 			RequestArrival_.Invoke(this, new BTRemoteAccessRequestEventArgs(ipstr, han, seq));

@@ -52,6 +52,8 @@ namespace btnaviReqHandler {
 
 		private DataTable receipt_ = null;
 
+		private DataTable newReceipt_ = null;
+
 		private VariableData sql_;
 
 		private BTDBRecords2 keyValues_;
@@ -67,8 +69,9 @@ namespace btnaviReqHandler {
 		/// <summary>
 		/// このクラスの新しいインスタンスを初期化します。
 		/// </summary>
-		internal BTRequestDB2(int seqno, ref REQ_DB_ACCESS reqdb, string ip) {
+		internal BTRequestDB2(int seqno, ushort reqId, ref REQ_DB_ACCESS reqdb, string ip) {
 			seqno_ = seqno;
+			reqId_ = reqId;
 			reqdb_ = reqdb;
 			ipAddress_ = ip;
 			// 可変長データは共有バッファを指すので、次の要求で上書きされる前に複写します。
@@ -99,7 +102,12 @@ namespace btnaviReqHandler {
 		/// <param name="disposing">マネージ／アンマネージ どちらのオブジェクトを解放するかのフラグ</param>
 		protected virtual void Dispose(bool disposing) {
 			if( disposing ) {
-				receipt_.Dispose();
+				if( receipt_ != null ) {
+					receipt_.Dispose();
+				}
+				if( newReceipt_ != null ) {
+					newReceipt_.Dispose();
+				}
 			}
 		}
 		#endregion
@@ -145,8 +153,6 @@ namespace btnaviReqHandler {
 		/// SELECT を実行する場合のキー＆Where指定データ(Condition)へのアクセスを提供します。
 		/// </summary>
 		public Variables KeyData {
-			// Shares the cached table with NewData. Whichever property is read first decides what
-			// both of them return.
 			get {
 				if( receipt_ == null ) {
 					receipt_ = this.GetReceipt(reqdb_.keydata);
@@ -160,10 +166,10 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public Variables NewData {
 			get {
-				if( receipt_ == null ) {
-					receipt_ = this.GetReceipt(reqdb_.newdata);
+				if( newReceipt_ == null ) {
+					newReceipt_ = this.GetReceipt(reqdb_.newdata);
 				}
-				return new Variables(receipt_);
+				return new Variables(newReceipt_);
 			}
 		}
 
@@ -202,11 +208,11 @@ namespace btnaviReqHandler {
 				dr = retVal.NewRow();
 			
 				System.Byte ch = (System.Byte)rcl.data.receipt[i];
-				for( j=0; ch != '\0'; j++ ) {
-					if( i+j >= limit ) {
+				for( j=0; ch != '\0'; j+=2 ) {
+					if( i+j+1 >= limit ) {
 						return retVal;
 					}
-					ch = (System.Byte)rcl.data.receipt[i+j];
+					ch = (System.Byte)(rcl.data.receipt[i+j] | rcl.data.receipt[i+j+1]);
 				}
 
 				if( j < 2 || i+j >= limit ) {
@@ -241,11 +247,11 @@ namespace btnaviReqHandler {
 						return retVal;
 					}
 					System.Byte ch2 = (System.Byte)rcl.data.receipt[i];
-					for( j=0; ch2 != '\0'; j++ ) {
-						if( i+j >= limit ) {
+					for( j=0; ch2 != '\0'; j+=2 ) {
+						if( i+j+1 >= limit ) {
 							return retVal;
 						}
-						ch2 = (System.Byte)rcl.data.receipt[i+j];
+						ch2 = (System.Byte)(rcl.data.receipt[i+j] | rcl.data.receipt[i+j+1]);
 					}
 
 					if( j < 2 ) {
@@ -253,6 +259,7 @@ namespace btnaviReqHandler {
 					}
 			
 					res = (System.String)System.Text.Encoding.Unicode.GetString((System.Byte[])(Array)rcl.data.receipt, i, j-2);
+					i += j;
 				}
 				break;
 				case (byte)DataType.TIME:
@@ -277,8 +284,11 @@ namespace btnaviReqHandler {
 					i += 4;
 					break;
 				case (byte)DataType.INTWORD:
-					res = (Int32)((System.Byte[])((Array)rcl.data.receipt).Clone()).Length;
-					i += ((System.Byte[])((Array)rcl.data.receipt).Clone()).Length;
+					if( i+2 > limit ) {
+						return retVal;
+					}
+					res = (Int32)BitConverter.ToUInt16((Byte[])(Array)rcl.data.receipt, i);
+					i += 2;
 					break;
 				case (byte)DataType.FLOAT:
 					if( i+4 > limit ) {

@@ -3,7 +3,7 @@ using System.Runtime.InteropServices;
 
 namespace btnaviReqHandler {
 	/// <summary>
-	/// 4-byte packing. dmy3 and dmy4 pad mode and size so that data starts on a 4-byte boundary.
+	/// 4-byte packing. dmy3 pads mode so that size, and after it data, start on their boundaries.
 	/// </summary>
 	[StructLayout(LayoutKind.Sequential, Pack=4)]
 	/// <summary>
@@ -40,11 +40,6 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public short		size;
 		/// <summary>
-		/// Two bytes that complete the 4-byte block begun by mode and size.
-		/// </summary>
-		[MarshalAs(UnmanagedType.ByValArray, SizeConst=2)]
-		private byte[]		dmy4;
-		/// <summary>
 		/// mode 0x02(書込み)の場合の書き込みデータ
 		/// </summary>
 		public VARIABLE_DATA data;
@@ -80,10 +75,12 @@ namespace btnaviReqHandler {
 		/// このクラスの新しいインスタンスを初期化します。
 		/// </summary>
 		/// <param name="seqno"> シーケンス番号</param>
+		/// <param name="reqId">リクエストの種類</param>
 		/// <param name="reqf">ファイル情報</param>
 		/// <param name="ip">IP アドレス</param>
-		internal BTRequestFile2(int seqno, ref REQ_FILE_ACCESS reqf, string ip) {
+		internal BTRequestFile2(int seqno, ushort reqId, ref REQ_FILE_ACCESS reqf, string ip) {
 			seqno_ = seqno;
+			reqId_ = reqId;
 			reqf_ = reqf;
 			ipAddress_ = ip;
 			// 可変長データは共有バッファを指すので、次の要求で上書きされる前に複写します。

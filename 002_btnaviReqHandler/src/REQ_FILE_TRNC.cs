@@ -45,8 +45,9 @@ namespace btnaviReqHandler {
 		/// <summary>
 		/// このクラスの新しいインスタンスを初期化します。
 		/// </summary>
-		internal BTRequestFileTransfer2(int seqno, ref REQ_FILE_TRNC req, string ip) {
+		internal BTRequestFileTransfer2(int seqno, ushort reqId, ref REQ_FILE_TRNC req, string ip) {
 			seqno_ = seqno;
+			reqId_ = reqId;
 			req_ = req;
 			ipAddress_ = ip;
 			options_ = VariableData.Options(req.option0, req.option1, req.option2);

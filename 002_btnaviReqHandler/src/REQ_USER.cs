@@ -54,8 +54,9 @@ namespace btnaviReqHandler {
 		/// <summary>
 		/// このクラスの新しいインスタンスを初期化します。
 		/// </summary>
-		internal BTRequestUser2(int seqno, ref REQ_USER req, string ip) {
+		internal BTRequestUser2(int seqno, ushort reqId, ref REQ_USER req, string ip) {
 			seqno_ = seqno;
+			reqId_ = reqId;
 			req_ = req;
 			ipAddress_ = ip;
 			options_ = VariableData.Options(req.option0, req.option1, req.option2);

@@ -77,7 +77,7 @@ namespace btnaviReqHandler {
 		#region IResponse メンバ
 
 		int IResponse.GetStructSize() {
-			return Marshal.SizeOf(GetStruct());
+			return Marshal.SizeOf(typeof(RES_DB_DATA));
 		}
 
 		IntPtr IResponse.GetStructPointer() {

@@ -91,6 +91,7 @@ namespace btnaviReqHandler.Tests {
 			Assert.Equal("127.0.0.9", request.Ip);
 			Assert.Equal(41u, request.SeqNo);
 			Assert.Equal(RequestID.REQID_DB_SELECT, request.Handy.RequestID);
+			Assert.Equal(RequestID.REQID_DB_SELECT, ((BTRequestDB2)request.Handy.Request).RequestID);
 			Thread.Sleep(300);
 			Assert.Equal("response reached", result.Result);
 			Assert.Equal(41u, result.SeqNo);
@@ -143,12 +144,14 @@ namespace btnaviReqHandler.Tests {
 			};
 
 			Assert.Contains("size=42", Terminal(port + 500, "send", "path=/up/", "name=a.dat", "ht=A.DAT", "opt1=x"));
+			Assert.Equal(RequestID.REQID_F_SEND, transfer.RequestID);
 			Assert.Equal("/up/", transfer.Directory);
 			Assert.Equal("a.dat", transfer.Filename);
 			Assert.Equal("A.DAT", transfer.DB_Filename);
 			Assert.Equal("x", transfer.Option(1));
 
 			Assert.Contains("procid=9", Terminal(port, "user", "type=3", "attach=1", "path=/p/", "name=n", "ht=h"));
+			Assert.Equal(RequestID.REQID_USER, user.RequestID);
 			Assert.Equal(3u, user.Type);
 			Assert.Equal(1, user.Attach);
 			Assert.Equal("n", user.FileName);
@@ -184,6 +187,8 @@ namespace btnaviReqHandler.Tests {
 			Assert.Equal("x", (string)request.SQL);
 			Assert.Equal("extract:123456789012", request.Option(1));
 			Assert.Contains("ret=2\nfield=1@0:\\xB1\\xB2\\xB3\nfield=4@0:\n", output);
+			// disposing a request whose records were never read as a table
+			request.Dispose();
 			ra.Open = false;
 		}
 
@@ -203,6 +208,7 @@ namespace btnaviReqHandler.Tests {
 			};
 
 			string output = Terminal(port + 500, "write", "path=/d/", "name=f.txt", "pos=10", "mode=0x08", "data=hello");
+			Assert.Equal(RequestID.REQID_F_WRITE, request.RequestID);
 			Assert.Equal(UpDown_ModeCode.WriteFileAdd, request.Mode);
 			Assert.Equal(10, request.Position);
 			Assert.Equal(5, request.Size);

@@ -39,7 +39,6 @@ typedef struct {
 	int32_t pos;
 	uint8_t mode, dmy3;
 	int16_t size;
-	uint8_t dmy4[2];
 	VARIABLE_DATA data, option[3];
 } REQ_FILE_ACCESS;
 typedef struct { HRCL_A_FILE att_file; VARIABLE_DATA option[3]; } REQ_FILE_TRNC;
