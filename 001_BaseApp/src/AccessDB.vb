@@ -127,9 +127,9 @@ Class AccessDB
         For Each col As DataColumn In dt.Columns
             If AddTablename = True Then
                 WhereCommand = _
-                WhereCommand & " ( " & dt.TableName & "." & col.ColumnName & " = ? ) AND "
+                WhereCommand & " ( " & dt.TableName & "." & col.ColumnName & " = ? OR ( ? IS NULL AND " & dt.TableName & "." & col.ColumnName & " IS NULL ) ) AND "
             Else
-                WhereCommand = WhereCommand & " ( " & col.ColumnName & " = ? ) AND "
+                WhereCommand = WhereCommand & " ( " & col.ColumnName & " = ? OR ( ? IS NULL AND " & col.ColumnName & " IS NULL ) ) AND "
             End If
             Dim param As New System.Data.OleDb.OleDbParameter
             param.ParameterName = "@p" & CStr(i)
@@ -141,6 +141,13 @@ Class AccessDB
             End If
             param.SourceVersion = DataRowVersion.Original
             cmd.Parameters.Add(param)
+            ' NULL どうしも一致とするため、同じ値をもう一度渡す
+            Dim nullParam As New System.Data.OleDb.OleDbParameter
+            nullParam.ParameterName = "@n" & CStr(i)
+            nullParam.SourceColumn = col.ColumnName
+            nullParam.OleDbType = param.OleDbType
+            nullParam.SourceVersion = DataRowVersion.Original
+            cmd.Parameters.Add(nullParam)
         Next
         cmd.CommandText = cmd.CommandText & Left(WhereCommand, Len(WhereCommand) - 5)
         cmd.Connection = cnt
@@ -203,9 +210,9 @@ Class AccessDB
         For Each col As DataColumn In dt.Columns
             If AddTablename = True Then
                 WhereCommand = _
-                WhereCommand & " ( " & dt.TableName & "." & col.ColumnName & " = ? ) AND "
+                WhereCommand & " ( " & dt.TableName & "." & col.ColumnName & " = ? OR ( ? IS NULL AND " & dt.TableName & "." & col.ColumnName & " IS NULL ) ) AND "
             Else
-                WhereCommand = WhereCommand & " ( " & col.ColumnName & " = ? ) AND "
+                WhereCommand = WhereCommand & " ( " & col.ColumnName & " = ? OR ( ? IS NULL AND " & col.ColumnName & " IS NULL ) ) AND "
             End If
             Dim param As New System.Data.OleDb.OleDbParameter
             param.ParameterName = "@p" & CStr(i)
@@ -217,6 +224,13 @@ Class AccessDB
             End If
             param.SourceVersion = DataRowVersion.Original
             cmd.Parameters.Add(param)
+            ' NULL どうしも一致とするため、同じ値をもう一度渡す
+            Dim nullParam As New System.Data.OleDb.OleDbParameter
+            nullParam.ParameterName = "@n" & CStr(i)
+            nullParam.SourceColumn = col.ColumnName
+            nullParam.OleDbType = param.OleDbType
+            nullParam.SourceVersion = DataRowVersion.Original
+            cmd.Parameters.Add(nullParam)
         Next
         cmd.CommandText = cmd.CommandText & Left(WhereCommand, Len(WhereCommand) - 5)
         cmd.Connection = cnt
@@ -291,8 +305,9 @@ Class AccessDB
 
 
     Private Shared tableNames() As String
+    Private Shared ReadOnly tableNamesLock As New Object
     Public Function GetTableName(ByVal position As Int16)
-        SyncLock tableNames
+        SyncLock tableNamesLock
             Return tableNames(position)
         End SyncLock
     End Function
@@ -300,7 +315,7 @@ Class AccessDB
         If tableNames Is Nothing Then
             Return 0
         Else
-            SyncLock tableNames
+            SyncLock tableNamesLock
                 Return tableNames.Length - 1
             End SyncLock
         End If
@@ -313,7 +328,7 @@ Class AccessDB
             ReDim tableNames(0)
             tableNames(0) = ""
         End If
-        SyncLock tableNames
+        SyncLock tableNamesLock
             ReDim tableNames(table.Rows.Count)
             For i As Integer = 0 To table.Rows.Count - 1
                 tableNames(i) = CType(table.Rows(i).ItemArray(2), System.String)
@@ -326,7 +341,7 @@ Class AccessDB
         Dim bRet As Boolean = False
         Dim tmpTableName As String
 
-        SyncLock tableNames
+        SyncLock tableNamesLock
             For Each tmpTableName In tableNames
                 If tmpTableName = tablename Then
                     bRet = True
@@ -606,6 +621,7 @@ Class AccessDB
         Dim dt As DataTable
         Dim dr As DataRow, RecCnt As Integer
         dt = GetSqlResult(SqlStr, tablename)
+        If dt Is Nothing Then Return -1
 
         Dim da As System.Data.OleDb.OleDbDataAdapter = _
             New System.Data.OleDb.OleDbDataAdapter
@@ -708,6 +724,7 @@ Class AccessDB
         For i = 1 To Len(SqlStr) - 5
             If Mid(SqlStr, i, 5) = "WHERE" Then
                 SqlResult = SqlResult & " " & Right(SqlStr, Len(SqlStr) - i + 1)
+                Exit For
             End If
         Next
 

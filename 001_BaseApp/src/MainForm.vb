@@ -73,8 +73,8 @@ Public Class MainForm
 
     Private Sub MainForm_Closed(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Closed
         Dim tc As ThreadControl
-        ' An exception stops the shutdown at that step without a message, and the later steps are
-        ' skipped.
+        ' An exception ends the saving steps with a message; the terminal threads are still told to
+        ' quit.
         Try
             BTRemoteAccess.Open = False '後ですといえばフォーム側でcloseをはじく様になる
             'UpDate不定のダイアログが出力されるため先にこっちを解除
@@ -85,14 +85,14 @@ Public Class MainForm
             ' Update receives the grid's current source, so it has to run before the source is
             ' cleared.
             DataGrid1.DataSource = Nothing
-
+        Catch ex As Exception
+            MsgBox("更新失敗" & vbCrLf & ex.ToString())
+        Finally
             '全ハンディにQuitを要求しスレッド終了を待つ
             For Each tc In threadControls.Values
                 tc.Quit()
             Next
             threadControls.Clear()
-
-        Catch ex As Exception
         End Try
     End Sub
 

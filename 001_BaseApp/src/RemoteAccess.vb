@@ -71,13 +71,13 @@ CreateTable:
                         Exit Select
                     End If
                 Else
-                    Ip = Right(Handy.Request.Option(1), Len(Handy.Request.Option(1)) - 8)
-                    sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, bthandyreq_db.NewValues, bthandyreq_db.TableName + "_" + Ip)
+                    Dim suffix As String = Mid(Handy.Request.Option(1), 9)
+                    sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, bthandyreq_db.NewValues, bthandyreq_db.TableName + "_" + suffix)
                     If sql = "" Then
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_Extract(sql, bthandyreq_db.TableName, Ip), Int16)
+                    rc = CType(access.Exec_Extract(sql, bthandyreq_db.TableName, suffix), Int16)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select

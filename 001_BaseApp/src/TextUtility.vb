@@ -16,10 +16,12 @@ Module TextUtility
         For i = 0 To accessdb.GetTableCount - 1
             table = CType(accessdb.GetTableName(i), String)
             Kill(cur_db_path + "\table_data\" + table + ".csv")
-            accessdb.Exec_Sql("SELECT " + table + ".*" + _
+            If accessdb.Exec_Sql("SELECT " + table + ".*" + _
                               "INTO [" + table + "#csv]" + _
                               "IN """ + cur_db_path + "\table_data" + """ ""Text;HDR=YES;""" + _
-                              "FROM " + table + ";")
+                              "FROM " + table + ";") = False Then
+                MsgBox(table + "のCSV変換に失敗しました。")
+            End If
         Next
     End Sub
     Sub Text2Table()
@@ -33,8 +35,10 @@ Module TextUtility
 
         For i = 0 To UBound(et)
             accessdb.Exec_Sql("DROP TABLE " + et(i))
-            accessdb.Exec_Sql("SELECT [" & et(i) & "#csv].* INTO [" & et(i) & "] FROM [" & et(i) & "#csv] IN """ & _
-                    accessdb.GetDBPath + "\table_data"" ""Text;HDR=YES;"";")
+            If accessdb.Exec_Sql("SELECT [" & et(i) & "#csv].* INTO [" & et(i) & "] FROM [" & et(i) & "#csv] IN """ & _
+                    accessdb.GetDBPath + "\table_data"" ""Text;HDR=YES;"";") = False Then
+                MsgBox(et(i) & "のテーブル変換に失敗しました。")
+            End If
         Next
     End Sub
 
@@ -64,5 +68,7 @@ Module TextUtility
 
 
         Loop
+        ' 最後に足した空の枠を除く
+        ReDim Preserve TBL(UBound(TBL) - 1)
     End Sub
 End Module

@@ -137,6 +137,14 @@ Partial Public Class JobTests
         Assert.Contains("ret=3", Terminal("count", "table=items"))
         Assert.Contains("ret=1", Terminal("count", "table=orders", "key=1:5"))
         Assert.Contains("field=2@0:say ""hi"", ok", Terminal("select", "table=orders"))
+
+        Dim bad As String = Path.Combine(Application.StartupPath, "table_data", "bad.csv")
+        File.WriteAllText(bad, "a,a" & vbCrLf)
+        Dim shown As Boolean = False
+        Answer(Sub(f) shown = True, DialogResult.OK)
+        TextUtility.Text2Table()
+        File.Delete(bad)
+        Assert.True(shown)
     End Sub
 
     <Fact>

@@ -29,6 +29,11 @@ Partial Public Class JobTests
         Terminal("fin", "table=items", "opt1=drop000000000009")
         Assert.Contains("ret=3", Terminal("count", "table=items"))
         Assert.Contains("ret=-1100", Terminal("count", "table=items_000000000009"))
+        ' a key value holding WHERE still removes the extracted rows, and an option without a suffix is answered
+        Terminal("insert", "table=items", "new=0:A04", "new=1:NOWHERE")
+        Assert.Contains("ret=1", Terminal("select", "table=items", "key=1:NOWHERE", "opt1=extract:000000000009"))
+        Assert.Contains("ret=0", Terminal("count", "table=items", "key=1:NOWHERE"))
+        Assert.Contains("ret=1", Terminal("select", "table=items", "key=0:A01", "opt1=extract"))
     End Sub
 
     <Fact>
@@ -45,6 +50,11 @@ Partial Public Class JobTests
         Terminal("delete", "table=items", "key=1:apple")
         Assert.Contains("ret=1", Terminal("count", "table=items", "key=1:apple"))
         Assert.Contains("ret=2", Terminal("count", "table=items"))
+        Dim access As New AccessDB()
+        access.InitDB()
+        access.Exec_Sql("INSERT INTO items (field1) VALUES ('A09')")
+        Terminal("delete", "table=items", "key=0:A09")
+        Assert.Contains("ret=0", Terminal("count", "table=items", "key=0:A09"))
     End Sub
 
     <Fact>
@@ -58,6 +68,8 @@ Partial Public Class JobTests
         Assert.Contains("field=1@0:12", Terminal("select", "table=stock", "key=0:S1"))
         Terminal("update", "table=stock", "key=0:S2", "new=1:4", "new=0@7:X")
         Assert.Contains("field=0@0:X" & vbLf & "field=1@0:4", Terminal("select", "table=stock", "key=1:4"))
+        access.Exec_Sql("INSERT INTO stock (code) VALUES ('S3')")
+        Assert.Contains("ret=1", Terminal("update", "table=stock", "key=0:S3", "new=1:7"))
     End Sub
 
     <Fact>
@@ -76,7 +88,7 @@ Partial Public Class JobTests
     Public Sub CancelledRequestsAreDroppedOrLoggedNotAnswered()
         AccessDB.IsWaitTime = True
         AccessDB.WaitTime = 1000
-        Dim running As Process = StartTerminal("-t", "3", "-b", "127.0.0.8", "-s", "200", "select", "table=items")
+        Dim running As Process = StartTerminal("-t", "3", "-b", "127.0.0.8", "-s", "200", "select", "table=items", "key=1:apple", "opt1=extract:000000000008")
         Threading.Thread.Sleep(300)
         Dim queued As Process = StartTerminal("-t", "3", "-b", "127.0.0.8", "-s", "201", "select", "table=items")
         Threading.Thread.Sleep(300)
@@ -107,6 +119,11 @@ Partial Public Class JobTests
     Public Sub HarmlessMistakesAnswerMinus1100AndProgramGoesOn()
         Assert.Contains("ret=-1100", Terminal("select", "table=nosuch", "key=0:x"))
         Assert.Contains("ret=-1100", Terminal("select", "table=items", "key=5:x"))
+        Assert.Contains("ret=1", Terminal("count", "table=items", "key=0:A01"))
+        Dim access As New AccessDB()
+        access.InitDB()
+        access.Exec_Sql("CREATE TABLE spaced ([a b] Varchar)")
+        Assert.Contains("ret=-1100", Terminal("delete", "table=spaced", "key=0:x"))
         Assert.Contains("ret=1", Terminal("count", "table=items", "key=0:A01"))
     End Sub
 End Class
