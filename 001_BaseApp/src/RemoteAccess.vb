@@ -13,7 +13,7 @@ Class RemoteAccess
         Dim pos As Long
         Dim pcname As String
         Dim databin() As Byte
-        Dim rc As Int16
+        Dim rc As Integer
 
         Dim bthandyreq_db As BTRequestDB2
         Dim bthandyreq_file As BTRequestFile2
@@ -62,7 +62,7 @@ CreateTable:
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_select(sql, bthandyreq_db.NewValues, bthandyresp_db.ResultValues), Int16)
+                    rc = CType(access.Exec_select(sql, bthandyreq_db.NewValues, bthandyresp_db.ResultValues), Integer)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -77,7 +77,7 @@ CreateTable:
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_Extract(sql, bthandyreq_db.TableName, suffix), Int16)
+                    rc = CType(access.Exec_Extract(sql, bthandyreq_db.TableName, suffix), Integer)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -94,14 +94,14 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues), Int16)
+                rc = CType(access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues), Integer)
                 If rc < 0 Then
                     sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, bthandyreq_db.NewValues, , False)
                     If sql = "" Then
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues), Int16)
+                    rc = CType(access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues), Integer)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -116,7 +116,7 @@ CreateTable:
             Case RequestID.REQID_DB_SQLDIRECT
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
-                rc = CType(access.Exec_selectintofile(bthandyreq_db.Sql, Handy.Ip, bthandyresp_db.ResultValues), Int16)
+                rc = CType(access.Exec_selectintofile(bthandyreq_db.Sql, Handy.Ip, bthandyresp_db.ResultValues), Integer)
                 If rc < 0 Then
                     Handy.Response.Result = -1100
                     Exit Select
@@ -181,7 +181,7 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_selectcount(sql), Int16)
+                rc = CType(access.Exec_selectcount(sql), Integer)
                 If rc < 0 Then
                     Handy.Response.Result = -1100
                 Else

@@ -55,6 +55,8 @@ Partial Public Class JobTests
         access.Exec_Sql("INSERT INTO items (field1) VALUES ('A09')")
         Terminal("delete", "table=items", "key=0:A09")
         Assert.Contains("ret=0", Terminal("count", "table=items", "key=0:A09"))
+        access.Exec_Sql("CREATE TABLE big AS WITH RECURSIVE c(x) AS (SELECT 1 UNION ALL SELECT x + 1 FROM c WHERE x < 40000) SELECT x AS field1 FROM c")
+        Assert.Contains("ret=40000", Terminal("count", "table=big"))
     End Sub
 
     <Fact>
