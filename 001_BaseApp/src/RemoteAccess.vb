@@ -131,14 +131,14 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_delete(sql, bthandyreq_db.TableName), Int16)
+                rc = CType(access.Exec_delete(sql, bthandyreq_db.TableName), Integer)
                 If rc < 0 Then
                     sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, Nothing, , False)
                     If sql = "" Then
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_delete(sql, bthandyreq_db.TableName), Int16)
+                    rc = CType(access.Exec_delete(sql, bthandyreq_db.TableName), Integer)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                     Else
@@ -156,14 +156,14 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName), Int16)
+                rc = CType(access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName), Integer)
                 If rc < 0 Then
                     sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, Nothing, , False)
                     If sql = "" Then
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName), Int16)
+                    rc = CType(access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName), Integer)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -191,17 +191,17 @@ CreateTable:
             Case RequestID.REQID_F_READ
                 bthandyreq_file = CType(Handy.Request, BTRequestFile2)
                 bthandyresp_file = CType(Handy.Response, BTResponseFile2)
-                If bthandyreq_file.Size = 0 Then
-                    bthandyresp_file.Result = 0
-                    bthandyresp_file.Pos = 0
-                    bthandyresp_file.Size = 0
-                    ReDim databin(1)
-                    bthandyresp_file.DataBinary = databin
-                    Exit Select
-                Else
-                    ReDim databin(bthandyreq_file.Size - 1)
-                End If
                 Try
+                    If bthandyreq_file.Size = 0 Then
+                        bthandyresp_file.Result = 0
+                        bthandyresp_file.Pos = 0
+                        bthandyresp_file.Size = 0
+                        ReDim databin(1)
+                        bthandyresp_file.DataBinary = databin
+                        Exit Select
+                    Else
+                        ReDim databin(bthandyreq_file.Size - 1)
+                    End If
                     pcname = bthandyreq_file.Directory + bthandyreq_file.Filename
                     pos = bthandyreq_file.Position
                     fp = CType(FreeFile(), Int16)

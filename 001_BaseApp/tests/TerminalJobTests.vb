@@ -57,6 +57,8 @@ Partial Public Class JobTests
         Assert.Contains("ret=0", Terminal("count", "table=items", "key=0:A09"))
         access.Exec_Sql("CREATE TABLE big AS WITH RECURSIVE c(x) AS (SELECT 1 UNION ALL SELECT x + 1 FROM c WHERE x < 40000) SELECT x AS field1 FROM c")
         Assert.Contains("ret=40000", Terminal("count", "table=big"))
+        Assert.Contains("ret=40000", Terminal("delete", "table=big"))
+        Assert.Contains("ret=39999", Terminal("count", "table=big"))
     End Sub
 
     <Fact>
@@ -72,6 +74,10 @@ Partial Public Class JobTests
         Assert.Contains("field=0@0:X" & vbLf & "field=1@0:4", Terminal("select", "table=stock", "key=1:4"))
         access.Exec_Sql("INSERT INTO stock (code) VALUES ('S3')")
         Assert.Contains("ret=1", Terminal("update", "table=stock", "key=0:S3", "new=1:7"))
+        ' rows alike in every column all change
+        access.Exec_Sql("CREATE TABLE alike (field1 Varchar)")
+        access.Exec_Sql("INSERT INTO alike WITH RECURSIVE c(x) AS (SELECT 1 UNION ALL SELECT x + 1 FROM c WHERE x < 40000) SELECT 'a' FROM c")
+        Assert.Contains("ret=40000", Terminal("update", "table=alike", "key=0:a", "new=0:b"))
     End Sub
 
     <Fact>
@@ -84,6 +90,8 @@ Partial Public Class JobTests
         Assert.Equal("Jello-world", File.ReadAllText(Path.Combine(Here, "f.txt")))
         Assert.Contains("data=world" & vbLf & "ret=0" & vbLf & "pos=11" & vbLf & "size=5", _
                         Terminal("-p", "65003", "read", "path=" & dir, "name=f.txt", "pos=6", "size=5"))
+        ' a size beyond the request's 16 bits arrives negative
+        Assert.Contains("ret=-1100", Terminal("-p", "65003", "read", "path=" & dir, "name=f.txt", "pos=0", "size=40000"))
     End Sub
 
     <Fact>
