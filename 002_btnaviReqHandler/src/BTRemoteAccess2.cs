@@ -1,6 +1,5 @@
 using	System;
 using System.Runtime.CompilerServices;
-using System.Collections;
 
 namespace btnaviReqHandler {
 	/// <summary>
@@ -35,7 +34,6 @@ namespace btnaviReqHandler {
 		private ushort dataPort_		= 65000;
 		private ushort filePort_		= 65003;
 		private ReqHandlerProxy reqHandler_;
-		private ArrayList handy_;
 
 		/// <summary>
 		/// BTRemoteAccess2 クラスのインスタンスを作成します。
@@ -46,7 +44,6 @@ namespace btnaviReqHandler {
 			reqHandler_.Result         += new BTRemoteAccessResultEventHandler(OnResult);
 			reqHandler_.Cancel         += new BTRemoteAccessCancelEventHandler(OnCancel);
 			reqHandler_.SystemEvent    += new BTRemoteAccessSystemEventHandler(OnSystemEvent);
-			handy_ = new ArrayList();
 		}
 
 		private bool isOpen_;

@@ -93,36 +93,4 @@ namespace btnaviReqHandler {
 			return rcl;
 		}
 	}
-
-	internal partial struct RES_DB_DATA {
-		/// <summary>
-		/// GetStruct が確保したレコードを解放します。
-		/// </summary>
-		internal void Free() {
-			rcl.data.Free();
-		}
-	}
-
-	internal partial struct RES_FILE_ACCESS {
-		/// <summary>
-		/// 送信したファイルの内容を解放します。
-		/// </summary>
-		internal void Free() {
-			data.Free();
-		}
-	}
-
-	internal partial struct RES_FILE_TRNC {
-		/// <summary>
-		/// 確保したメモリはありません。
-		/// </summary>
-		internal void Free() { }
-	}
-
-	internal partial struct RES_USER {
-		/// <summary>
-		/// 確保したメモリはありません。
-		/// </summary>
-		internal void Free() { }
-	}
 }

@@ -219,7 +219,7 @@ namespace btnaviReqHandler {
 					return retVal;
 				}
 			
-				System.String str = (System.String)System.Text.Encoding.Unicode.GetString((System.Byte[])(Array)rcl.data.receipt, i, j-2);
+				System.String str = System.Text.Encoding.Unicode.GetString((System.Byte[])(Array)rcl.data.receipt, i, j-2);
 				ch = (System.Byte)rcl.data.receipt[i+j];
 
 				i += j+2;
@@ -240,7 +240,7 @@ namespace btnaviReqHandler {
 					if( i+2*4 > limit ) {
 						return retVal;
 					}
-					res = (System.String)System.Text.Encoding.Unicode.GetString((System.Byte[])(Array)rcl.data.receipt, i, 2*4);
+					res = System.Text.Encoding.Unicode.GetString((System.Byte[])(Array)rcl.data.receipt, i, 2*4);
 					i += 8;
 
 					if( i >= limit ) {
@@ -258,7 +258,7 @@ namespace btnaviReqHandler {
 						return retVal;
 					}
 			
-					res = (System.String)System.Text.Encoding.Unicode.GetString((System.Byte[])(Array)rcl.data.receipt, i, j-2);
+					res = System.Text.Encoding.Unicode.GetString((System.Byte[])(Array)rcl.data.receipt, i, j-2);
 					i += j;
 				}
 				break;
@@ -266,21 +266,21 @@ namespace btnaviReqHandler {
 					if( i+4 > limit ) {
 						return retVal;
 					}
-					res = (Int32)BitConverter.ToInt32((Byte[])(Array)rcl.data.receipt, i);
+					res = BitConverter.ToInt32((Byte[])(Array)rcl.data.receipt, i);
 					i += 4;
 					break;
 				case (byte)DataType.DATE:
 					if( i+4 > limit ) {
 						return retVal;
 					}
-					res = (Int32)BitConverter.ToInt32((Byte[])(Array)rcl.data.receipt, i);
+					res = BitConverter.ToInt32((Byte[])(Array)rcl.data.receipt, i);
 					i += 4;
 					break;
 				case (byte)DataType.INT:
 					if( i+4 > limit ) {
 						return retVal;
 					}
-					res = (Int32)BitConverter.ToInt32((Byte[])(Array)rcl.data.receipt, i);
+					res = BitConverter.ToInt32((Byte[])(Array)rcl.data.receipt, i);
 					i += 4;
 					break;
 				case (byte)DataType.INTWORD:
@@ -294,7 +294,7 @@ namespace btnaviReqHandler {
 					if( i+4 > limit ) {
 						return retVal;
 					}
-					res = (Single)BitConverter.ToSingle((Byte[])(Array)rcl.data.receipt, i);
+					res = BitConverter.ToSingle((Byte[])(Array)rcl.data.receipt, i);
 					i += 4;
 					break;
 				default:

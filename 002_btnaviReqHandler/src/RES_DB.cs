@@ -13,6 +13,13 @@ namespace btnaviReqHandler {
 		/// 処理結果(件数、エラーは負の値)
 		/// </summary>
 		public int ret;
+
+		/// <summary>
+		/// GetStruct が確保したレコードを解放します。
+		/// </summary>
+		internal void Free() {
+			rcl.data.Free();
+		}
 	}
 	
 	/// <summary>

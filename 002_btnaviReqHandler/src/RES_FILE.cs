@@ -16,6 +16,13 @@ namespace btnaviReqHandler {
 		public int ret;
 		public int pos;
 		public int size;
+
+		/// <summary>
+		/// 送信したファイルの内容を解放します。
+		/// </summary>
+		internal void Free() {
+			data.Free();
+		}
 	}
 
 	/// <summary>

@@ -9,6 +9,11 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public int result;
 		public int size;
+
+		/// <summary>
+		/// 確保したメモリはありません。
+		/// </summary>
+		internal void Free() { }
 	}
 
 	/// <summary>

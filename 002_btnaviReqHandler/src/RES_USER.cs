@@ -10,6 +10,11 @@ namespace btnaviReqHandler {
 		/// </summary>
 		public int result;
 		public byte procId;
+
+		/// <summary>
+		/// 確保したメモリはありません。
+		/// </summary>
+		internal void Free() { }
 	}
 
 	/// <summary>

@@ -93,10 +93,9 @@ namespace btnaviReqHandler {
 		}
 
 		/// <summary>
-		/// The buffer size works out to 34 × 1024 = 34816 bytes. It is the most that any
-		/// btrqGetRequest call may write.
+		/// 34816 bytes, the most that any btrqGetRequest call may write.
 		/// </summary>
-		private const int buff_size_ = 34 * 1024 * 1024 / 1024;
+		private const int buff_size_ = 34 * 1024;
 
 		// event
 		private BTRemoteAccessRequestEventHandler RequestArrival_;
@@ -181,7 +180,6 @@ namespace btnaviReqHandler {
 				Result_.Invoke(this, new BTRemoteAccessResultEventArgs(GetIp(Index), "response reached", lParam));
 				break;
 			case (short)RES_RESULT.REQID_ERR:
-				err_data = new RES_ERR();
 				// The error detail is read only when its sequence number matches lParam. Otherwise
 				// only the sequence number that was read is reported.
 				btrqGetRequest(ReqId, Index, Marshal.SizeOf(typeof(RES_ERR)), this.pBuffer, this.pSeqNum);
@@ -274,9 +272,7 @@ namespace btnaviReqHandler {
 		private void GetRequestFile(int reqID, int index, uint seq) {
 			string						ipstr = GetIp(index);
 			BTHandy2	han			= new BTHandy2(index, ipstr, ((RequestID)reqID), seq);
-			REQ_FILE_ACCESS	pf;
-
-			pf = new REQ_FILE_ACCESS();
+			REQ_FILE_ACCESS	req_file_access;
 
 			btrqGetRequest(
 				 reqID,
@@ -288,7 +284,7 @@ namespace btnaviReqHandler {
 			
 			int RSeq = Marshal.ReadInt32(this.pSeqNum);
 
-			pf  = (REQ_FILE_ACCESS)Marshal.PtrToStructure(this.pBuffer, typeof(REQ_FILE_ACCESS));
+			req_file_access  = (REQ_FILE_ACCESS)Marshal.PtrToStructure(this.pBuffer, typeof(REQ_FILE_ACCESS));
 
 			DebugLog._DebugPrint("GetRequestFile\t["+seq.ToString()+"]["+reqID.ToString()+"]["+ipstr+"]\r\n");
 
@@ -298,7 +294,7 @@ namespace btnaviReqHandler {
 				return;
 			}
 
-			han.request_  = new BTRequestFile2(RSeq, (ushort)reqID, ref pf, ipstr);
+			han.request_  = new BTRequestFile2(RSeq, (ushort)reqID, ref req_file_access, ipstr);
 			han.response_ = new BTResponseFile2(RSeq);
 
 			RequestArrival_.Invoke(this, new BTRemoteAccessRequestEventArgs(ipstr, han, seq));
@@ -309,10 +305,8 @@ namespace btnaviReqHandler {
 		/// </summary>
 		private void GetRequestFileTrans(int reqID, int index, uint seq) {
 			string	ipstr = GetIp(index);
-			REQ_FILE_TRNC	req_file_access;
+			REQ_FILE_TRNC	req_file_trnc;
 			BTHandy2 han	= new BTHandy2(index, ipstr, ((RequestID)reqID), seq);
-
-			req_file_access  = new REQ_FILE_TRNC();
 
 			// an Š—‚’u“‚«”ò‚Î‚³‚ê‚È‚¢
 			btrqGetRequest(
@@ -325,7 +319,7 @@ namespace btnaviReqHandler {
 
 			int RSeq = Marshal.ReadInt32(this.pSeqNum);
 
-			req_file_access = (REQ_FILE_TRNC)Marshal.PtrToStructure(this.pBuffer, typeof(REQ_FILE_TRNC));
+			req_file_trnc = (REQ_FILE_TRNC)Marshal.PtrToStructure(this.pBuffer, typeof(REQ_FILE_TRNC));
 
 			DebugLog._DebugPrint("GetRequestFileTrans\t["+seq.ToString()+"]["+reqID.ToString()+"]["+ipstr+"]\r\n");
 
@@ -335,7 +329,7 @@ namespace btnaviReqHandler {
 				return;
 			}
 
-			han.request_  = new BTRequestFileTransfer2(RSeq, (ushort)reqID, ref req_file_access, ipstr);
+			han.request_  = new BTRequestFileTransfer2(RSeq, (ushort)reqID, ref req_file_trnc, ipstr);
 			han.response_ = new BTResponseFileTransfer2(RSeq);
 
 			RequestArrival_.Invoke(this, new BTRemoteAccessRequestEventArgs(ipstr, han, seq));
@@ -347,7 +341,7 @@ namespace btnaviReqHandler {
 		private void GetRequestUser(int reqID, int index, uint seq) {
 			string									ipstr = GetIp(index);
 			BTHandy2				han		= new BTHandy2(index, ipstr, ((RequestID)reqID), seq);
-			REQ_USER				rcl		= new REQ_USER();
+			REQ_USER				req_user;
 
 			btrqGetRequest(
 				  reqID,
@@ -359,7 +353,7 @@ namespace btnaviReqHandler {
 
 			int RSeq = Marshal.ReadInt32(this.pSeqNum);
 
-			rcl  = (REQ_USER)Marshal.PtrToStructure(this.pBuffer, typeof(REQ_USER));
+			req_user  = (REQ_USER)Marshal.PtrToStructure(this.pBuffer, typeof(REQ_USER));
 
 			DebugLog._DebugPrint("GetRequestUser\t["+seq.ToString()+"]["+reqID.ToString()+"]["+ipstr+"]\r\n");
 
@@ -369,7 +363,7 @@ namespace btnaviReqHandler {
 				return;
 			}
 
-			han.request_  = new BTRequestUser2(RSeq, (ushort)reqID, ref rcl, ipstr);
+			han.request_  = new BTRequestUser2(RSeq, (ushort)reqID, ref req_user, ipstr);
 			han.response_ = new BTResponseUser2(RSeq);
 
 			RequestArrival_.Invoke(this, new BTRemoteAccessRequestEventArgs(ipstr, han, seq));
