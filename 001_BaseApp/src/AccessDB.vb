@@ -239,7 +239,7 @@ Class AccessDB
 
     Private Function CreateFieldTable(ByRef FieldNames As String(), ByRef Types As Type(), ByRef tablename As String) As Int16
         Dim SelectCommand As String = String.Empty
-        Dim samp As Integer
+        Dim i As Integer
         Try
             SelectCommand = "SELECT * FROM " & tablename & ";"
             ' mod_20160521 
@@ -252,9 +252,9 @@ Class AccessDB
                   cmd.ExecuteReader(CommandBehavior.SchemaOnly)
                 ReDim FieldNames(dr.FieldCount)
                 ReDim Types(dr.FieldCount)
-                For samp = 0 To dr.FieldCount - 1
-                    FieldNames(samp) = dr.GetName(samp)
-                    Types(samp) = dr.GetFieldType(samp)
+                For i = 0 To dr.FieldCount - 1
+                    FieldNames(i) = dr.GetName(i)
+                    Types(i) = dr.GetFieldType(i)
                 Next
                 CreateFieldTable = dr.FieldCount
                 dr.Close()
@@ -460,7 +460,7 @@ Class AccessDB
     Private Function MakeSql_MakeWhere(ByRef SqlStr As String, ByRef KeyRecords As btnaviReqHandler.BTDBRecords2, _
                                        ByRef tablename As String, ByRef FieldCount As Int16, ByRef FieldNames As String(), ByRef Types As Type(), _
                                        Optional ByVal AddTablename As Boolean = True) As Boolean
-        Dim i As Int16, WhereStr As String, IsStr As String, ValueStr As String, Darary() As String
+        Dim i As Int16, WhereStr As String, IsStr As String, ValueStr As String, WhereParts() As String
 
         If KeyRecords.Count <= 0 Then
             Return True
@@ -489,15 +489,15 @@ Class AccessDB
 
             If (Types(KeyRecords.Item(i).Index) Is System.Type.GetType("System.String")) _
                 And Len(KeyRecords.Item(i).Value) > 0 Then
-                Darary = New String() {WhereStr, tablename, FieldNames(KeyRecords.Item(i).Index), IsStr, """", EscapeQuotes(ValueStr), """" & " And "}
-                WhereStr = String.Concat(Darary)
+                WhereParts = New String() {WhereStr, tablename, FieldNames(KeyRecords.Item(i).Index), IsStr, """", EscapeQuotes(ValueStr), """" & " And "}
+                WhereStr = String.Concat(WhereParts)
             Else
                 If Len(KeyRecords.Item(i).Value) > 0 AndAlso Not IsNumericLiteral(ValueStr) Then
                     MakeSql_MakeWhere = False
                     Exit Function
                 End If
-                Darary = New String() {WhereStr, tablename, FieldNames(KeyRecords.Item(i).Index), IsStr, ValueStr, " AND "}
-                WhereStr = String.Concat(Darary)
+                WhereParts = New String() {WhereStr, tablename, FieldNames(KeyRecords.Item(i).Index), IsStr, ValueStr, " AND "}
+                WhereStr = String.Concat(WhereParts)
             End If
         Next
         SqlStr = SqlStr & Left(WhereStr, Len(WhereStr) - 5)
@@ -668,20 +668,20 @@ Class AccessDB
                     Exit Function
                 End If
 
-                If dt.Columns.Item(CInt(NewValues.Item(a).Index)).DataType Is System.Type.GetType("System.String") Then
-                    dt.Rows(0).Item(CInt(NewValues.Item(a).Index)) = NewValues.Item(a).Value
+                If dt.Columns.Item(NewValues.Item(a).Index).DataType Is System.Type.GetType("System.String") Then
+                    dt.Rows(0).Item(NewValues.Item(a).Index) = NewValues.Item(a).Value
                 Else
 
                     ' mod_20160521 
                     ' 直接設定
-                    If NewValues.Item(a).Operation = 0 Then
-                        dt.Rows(0).Item(CInt(NewValues.Item(a).Index)) = NewValues.Item(a).Value
+                    If NewValues.Item(a).Operation = btnaviReqHandler.ArithmeticOperation.SET Then
+                        dt.Rows(0).Item(NewValues.Item(a).Index) = NewValues.Item(a).Value
                         ' 加算
-                    ElseIf NewValues.Item(a).Operation = 7 Then
-                        dt.Rows(0).Item(CInt(NewValues.Item(a).Index)) += CInt(NewValues.Item(a).Value)
+                    ElseIf NewValues.Item(a).Operation = btnaviReqHandler.ArithmeticOperation.ADD Then
+                        dt.Rows(0).Item(NewValues.Item(a).Index) += CInt(NewValues.Item(a).Value)
                         ' 減算
-                    ElseIf NewValues.Item(a).Operation = 9 Then
-                        dt.Rows(0).Item(CInt(NewValues.Item(a).Index)) -= CInt(NewValues.Item(a).Value)
+                    ElseIf NewValues.Item(a).Operation = btnaviReqHandler.ArithmeticOperation.SUBTRACT Then
+                        dt.Rows(0).Item(NewValues.Item(a).Index) -= CInt(NewValues.Item(a).Value)
                     End If
 
                 End If
@@ -707,7 +707,7 @@ Class AccessDB
     '   Ip : サフィックス
     '   戻り : 抽出したレコードの数
     Public Function Exec_Extract(ByRef SqlStr As String, ByRef tablename As String, ByRef Ip As String) As Integer
-        Dim SelectOption(4) As String, SelectNum(4) As Int16, i As Object, SqlResult As String, RecCnt As Integer
+        Dim i As Integer, SqlResult As String, RecCnt As Integer
 
         ' 前の過去データーを削除
         SqlResult = "DROP TABLE " & tablename & "_" & Ip
@@ -734,9 +734,9 @@ Class AccessDB
         End If
 
         ' 再抽出したレコード数を表示
-        Dim RetCnt As String
-        RetCnt = "SELECT COUNT(*) FROM " & tablename & "_" & Ip
-        RecCnt = Exec_selectcount(RetCnt)
+        Dim CountSql As String
+        CountSql = "SELECT COUNT(*) FROM " & tablename & "_" & Ip
+        RecCnt = Exec_selectcount(CountSql)
 
         Return RecCnt
     End Function

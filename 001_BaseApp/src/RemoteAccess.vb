@@ -62,7 +62,7 @@ CreateTable:
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_select(sql, bthandyreq_db.NewValues, bthandyresp_db.ResultValues), Integer)
+                    rc = access.Exec_select(sql, bthandyreq_db.NewValues, bthandyresp_db.ResultValues)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -77,7 +77,7 @@ CreateTable:
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_Extract(sql, bthandyreq_db.TableName, suffix), Integer)
+                    rc = access.Exec_Extract(sql, bthandyreq_db.TableName, suffix)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -94,14 +94,14 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues), Integer)
+                rc = access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues)
                 If rc < 0 Then
                     sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, bthandyreq_db.NewValues, , False)
                     If sql = "" Then
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues), Integer)
+                    rc = access.Exec_selectintofile(sql, Handy.Ip, bthandyresp_db.ResultValues)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -116,7 +116,7 @@ CreateTable:
             Case RequestID.REQID_DB_SQLDIRECT
                 bthandyreq_db = CType(Handy.Request, BTRequestDB2)
                 bthandyresp_db = CType(Handy.Response, BTResponseDB2)
-                rc = CType(access.Exec_selectintofile(bthandyreq_db.Sql, Handy.Ip, bthandyresp_db.ResultValues), Integer)
+                rc = access.Exec_selectintofile(bthandyreq_db.Sql, Handy.Ip, bthandyresp_db.ResultValues)
                 If rc < 0 Then
                     Handy.Response.Result = -1100
                     Exit Select
@@ -131,14 +131,14 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_delete(sql, bthandyreq_db.TableName), Integer)
+                rc = access.Exec_delete(sql, bthandyreq_db.TableName)
                 If rc < 0 Then
                     sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, Nothing, , False)
                     If sql = "" Then
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_delete(sql, bthandyreq_db.TableName), Integer)
+                    rc = access.Exec_delete(sql, bthandyreq_db.TableName)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                     Else
@@ -156,14 +156,14 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName), Integer)
+                rc = access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName)
                 If rc < 0 Then
                     sql = access.MakeSql_Select(bthandyreq_db.TableName, bthandyreq_db.KeyValues, Nothing, , False)
                     If sql = "" Then
                         Handy.Response.Result = -1100
                         Exit Select
                     End If
-                    rc = CType(access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName), Integer)
+                    rc = access.Exec_update(sql, bthandyreq_db.NewValues, bthandyreq_db.TableName)
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
@@ -181,7 +181,7 @@ CreateTable:
                     Handy.Response.Result = -1100
                     Exit Select
                 End If
-                rc = CType(access.Exec_selectcount(sql), Integer)
+                rc = access.Exec_selectcount(sql)
                 If rc < 0 Then
                     Handy.Response.Result = -1100
                 Else
@@ -207,7 +207,6 @@ CreateTable:
                     fp = CType(FreeFile(), Int16)
                     FileOpen(fp, pcname, OpenMode.Binary, OpenAccess.Read)
                     FileGet(fp, databin, pos + 1)
-                    FileClose(fp)
                     FileClose(fp)
                     bthandyresp_file.Result = 0
                     bthandyresp_file.Pos = bthandyreq_file.Position + bthandyreq_file.Size
@@ -266,7 +265,7 @@ CreateTable:
 
             Case RequestID.REQID_DB_FIN
                 If Left(Handy.Request.Option(1), 4) = "drop" Then
-                    rc = CType(access.Exec_DropExtract(Right(Handy.Request.Option(1), 12)), Int16)
+                    rc = access.Exec_DropExtract(Right(Handy.Request.Option(1), 12))
                     If rc < 0 Then
                         Handy.Response.Result = -1100
                         Exit Select
