@@ -20,7 +20,7 @@ Partial Class MainForm
     Friend WithEvents FontDialog1 As System.Windows.Forms.FontDialog
     Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
     Friend WithEvents DataGrid1 As System.Windows.Forms.DataGrid
-    Friend WithEvents FongChange As System.Windows.Forms.MenuItem
+    Friend WithEvents FontChange As System.Windows.Forms.MenuItem
     Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
     Friend WithEvents Csv2Table As System.Windows.Forms.MenuItem
     Friend WithEvents Table2Csv As System.Windows.Forms.MenuItem
@@ -49,7 +49,7 @@ Partial Class MainForm
         Me.Table2Csv = New System.Windows.Forms.MenuItem
         Me.TableAllClear = New System.Windows.Forms.MenuItem
         Me.MenuItem1 = New System.Windows.Forms.MenuItem
-        Me.FongChange = New System.Windows.Forms.MenuItem
+        Me.FontChange = New System.Windows.Forms.MenuItem
         Me.MenuSelRealtime = New System.Windows.Forms.MenuItem
         Me.DispStatus = New System.Windows.Forms.MenuItem
         Me.MenuItem3 = New System.Windows.Forms.MenuItem
@@ -107,13 +107,13 @@ Partial Class MainForm
         'MenuItem1
         '
         Me.MenuItem1.Index = 2
-        Me.MenuItem1.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.FongChange, Me.MenuSelRealtime, Me.DispStatus})
+        Me.MenuItem1.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.FontChange, Me.MenuSelRealtime, Me.DispStatus})
         Me.MenuItem1.Text = "表示"
         '
-        'FongChange
+        'FontChange
         '
-        Me.FongChange.Index = 0
-        Me.FongChange.Text = "フォント変更"
+        Me.FontChange.Index = 0
+        Me.FontChange.Text = "フォント変更"
         '
         'MenuSelRealtime
         '

@@ -154,7 +154,7 @@ Public Class MainForm
         End If
     End Sub
 
-    Private Sub FongChange_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FongChange.Click
+    Private Sub FontChange_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FontChange.Click
         Try
             FontDialog1.Font = DataGrid1.Font
             FontDialog1.Color = DataGrid1.ForeColor

@@ -26,18 +26,18 @@ Module TextUtility
     End Sub
     Sub Text2Table()
         Dim i As Short
-        Dim et() As String = New String(0) {}
+        Dim tables() As String = New String(0) {}
         Dim accessdb As AccessDB = New AccessDB
 
         accessdb.InitDB()
-        Call GetFIL_FUN(accessdb.GetDBPath() + "\table_data\", et)
+        Call GetCsvTableNames(accessdb.GetDBPath() + "\table_data\", tables)
         On Error Resume Next
 
-        For i = 0 To UBound(et)
-            accessdb.Exec_Sql("DROP TABLE " + et(i))
-            If accessdb.Exec_Sql("SELECT [" & et(i) & "#csv].* INTO [" & et(i) & "] FROM [" & et(i) & "#csv] IN """ & _
+        For i = 0 To UBound(tables)
+            accessdb.Exec_Sql("DROP TABLE " + tables(i))
+            If accessdb.Exec_Sql("SELECT [" & tables(i) & "#csv].* INTO [" & tables(i) & "] FROM [" & tables(i) & "#csv] IN """ & _
                     accessdb.GetDBPath + "\table_data"" ""Text;HDR=YES;"";") = False Then
-                MsgBox(et(i) & "のテーブル変換に失敗しました。")
+                MsgBox(tables(i) & "のテーブル変換に失敗しました。")
             End If
         Next
     End Sub
@@ -53,7 +53,7 @@ Module TextUtility
         Next i
     End Sub
 
-    Private Sub GetFIL_FUN(ByVal Path As String, ByRef TBL() As String)
+    Private Sub GetCsvTableNames(ByVal Path As String, ByRef TBL() As String)
         Dim temp As String
 
         ReDim TBL(0)

@@ -113,7 +113,7 @@ Partial Public Class JobTests
                                     form.FontDialog1.Font = chosen
                                     form.FontDialog1.Color = Color.Red
                                 End Sub, DialogResult.OK)
-        form.FongChange.PerformClick()
+        form.FontChange.PerformClick()
         Assert.Equal(chosen, form.DataGrid1.Font)
         Assert.Equal(Color.Red, form.DataGrid1.ForeColor)
     End Sub
