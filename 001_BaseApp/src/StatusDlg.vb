@@ -16,11 +16,11 @@ Partial Public Class StatusDlg
         Dim item As ListViewItem
         For Each item In ListView1.Items
             If item.Text = ip Then
-                GoTo 1001
+                GoTo ItemFound
             End If
         Next
         item = ListView1.Items.Add(ip)
-1001:
+ItemFound:
         If enable = True Then
             item.ImageIndex = 0
         Else
